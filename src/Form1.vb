@@ -310,7 +310,9 @@ Public Class Form1
             DrawCenteredText(g, "Press Start to play again", New Font("Segoe UI", 12), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 + 50)))
         Else
             If isPaused Then
-                DrawCenteredText(g, "PAUSED", New Font("Segoe UI", 36, FontStyle.Bold), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 - 20)))
+                Using pausedFont As New Font("Segoe UI", 36, FontStyle.Bold)
+                    DrawCenteredText(g, "PAUSED", pausedFont, Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 - 20)))
+                End Using
             ElseIf Not isRunning Then
                 DrawCenteredText(g, "Aerial Warfare", New Font("Segoe UI", 28, FontStyle.Bold), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 - 40)))
                 DrawCenteredText(g, "Press Start (or Enter) to begin", New Font("Segoe UI", 14), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 + 10)))
