@@ -43,8 +43,8 @@ Public Class Form1
         ' in ticks.
         gameTimer = New Timer With {.Interval = 16}
         AddHandler gameTimer.Tick, AddressOf GameLoop
-        AddHandler Me.KeyDown, AddressOf OnKeyDown
-        AddHandler Me.KeyUp, AddressOf OnKeyUp
+        AddHandler Me.KeyDown, AddressOf Form1_KeyDown
+        AddHandler Me.KeyUp, AddressOf Form1_KeyUp
 
     End Sub
 
@@ -224,7 +224,7 @@ Public Class Form1
     End Sub
 
     '-------------------- Input Handling --------------------
-    Private Sub OnKeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_KeyDown(sender As Object, e As KeyEventArgs)
         If Not isRunning Then
             If e.KeyCode = Keys.Enter Then
                 StartGame()
@@ -250,7 +250,7 @@ Public Class Form1
         UpdateMovementFromKeys()
     End Sub
 
-    Private Sub OnKeyUp(sender As Object, e As KeyEventArgs)
+    Private Sub Form1_KeyUp(sender As Object, e As KeyEventArgs)
         If keysPressed.Contains(e.KeyCode) Then
             keysPressed.Remove(e.KeyCode)
         End If
