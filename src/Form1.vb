@@ -7,7 +7,7 @@ Public Class Form1
     Private rand As New Random()
 
     ' Game state
-    Private player2 As Player
+    Private playerShip As Player
     Private bullets As New List(Of Bullet)()
     Private enemies As New List(Of Enemy)()
     Private explosions As New List(Of Explosion)()
@@ -61,7 +61,7 @@ Public Class Form1
 
     Private Sub InitializeGame()
         ' The player starts centered horizontally, 80 px above the bottom edge.
-        player2 = New Player(New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height - 80)))
+        playerShip = New Player(New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height - 80)))
         bullets.Clear()
         enemies.Clear()
         explosions.Clear()
@@ -108,7 +108,7 @@ Public Class Form1
         End If
 
         ' Update player movement
-        player2.Update(ClientSize)
+        playerShip.Update(ClientSize)
 
 
         spawnCounter += 1
@@ -181,12 +181,12 @@ Public Class Form1
         For i = enemies.Count - 1 To 0 Step -1
             ' Every overlapping enemy costs one life and is removed. Several hits in the same tick
             ' cost several lives.
-            Dim pRect As RectangleF = player2.Bounds
+            Dim pRect As RectangleF = playerShip.Bounds
             If pRect.IntersectsWith(enemies(i).Bounds) Then
-                player2.Lives -= 1
-                explosions.Add(New Explosion(player2.Position))
+                playerShip.Lives -= 1
+                explosions.Add(New Explosion(playerShip.Position))
                 enemies.RemoveAt(i)
-                If player2.Lives <= 0 Then
+                If playerShip.Lives <= 0 Then
                     ' Game over
                     EndGame()
                 End If
@@ -219,7 +219,7 @@ Public Class Form1
     '-------------------- UI helpers --------------------
     Private Sub UpdateUILabels()
         lblScore.Text = $"Score: {score}"
-        lblLives.Text = $"Lives: {player2.Lives}"
+        lblLives.Text = $"Lives: {playerShip.Lives}"
         lblLevel.Text = $"Level: {level}"
     End Sub
 
@@ -239,7 +239,7 @@ Public Class Form1
         ' Space fires on every KeyDown, including key repeats. The cooldown in Shoot sets the real
         ' fire rate.
         If e.KeyCode = Keys.Space Then
-            Dim b As Bullet = player2.Shoot()
+            Dim b As Bullet = playerShip.Shoot()
             If b IsNot Nothing Then
                 bullets.Add(b)
             End If
@@ -269,7 +269,7 @@ Public Class Form1
         If keysPressed.Contains(Keys.Up) OrElse keysPressed.Contains(Keys.W) Then vy -= 1
         If keysPressed.Contains(Keys.Down) OrElse keysPressed.Contains(Keys.S) Then vy += 1
 
-        player2.SetInputVelocity(vx, vy)
+        playerShip.SetInputVelocity(vx, vy)
     End Sub
 
     '-------------------- Drawing --------------------
@@ -285,8 +285,8 @@ Public Class Form1
 
         ' The player is hidden only on the game-over screen, which is when the game is stopped and
         ' no lives are left.
-        If isRunning OrElse player2.Lives > 0 Then
-            player2.Draw(g)
+        If isRunning OrElse playerShip.Lives > 0 Then
+            playerShip.Draw(g)
         End If
 
 
@@ -304,7 +304,7 @@ Public Class Form1
         Next
 
         ' Overlay text
-        If Not isRunning AndAlso player2.Lives <= 0 Then
+        If Not isRunning AndAlso playerShip.Lives <= 0 Then
             DrawCenteredText(g, "GAME OVER", New Font("Segoe UI", 36, FontStyle.Bold), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 - 40)))
             DrawCenteredText(g, $"Final Score: {score}", New Font("Segoe UI", 18, FontStyle.Bold), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 + 10)))
             DrawCenteredText(g, "Press Start to play again", New Font("Segoe UI", 12), Brushes.White, New PointF(CSng(ClientSize.Width / 2), CSng(ClientSize.Height / 2 + 50)))

@@ -48,7 +48,7 @@ Public Class GameTests
     End Function
 
     Private Function Ship() As PointF
-        Return State("player2").Position
+        Return State("playerShip").Position
     End Function
 
     ''' <summary>Holds the keys for one tick, releases them for another, and returns the move.</summary>
@@ -93,10 +93,10 @@ Public Class GameTests
         Assert.Equal(-5.5 / Math.Sqrt(2), diagonal.Y, 4)
         Assert.Equal(PointF.Empty, Moved(Keys.Left, Keys.Right))
 
-        State("player2").Position = New PointF(-100, 900)
+        State("playerShip").Position = New PointF(-100, 900)
         Tick()
         Assert.Equal(New PointF(20, 580), Ship())
-        State("player2").Position = New PointF(1000, -100)
+        State("playerShip").Position = New PointF(1000, -100)
         Tick()
         Assert.Equal(New PointF(780, 20), Ship())
     End Sub
@@ -174,7 +174,7 @@ Public Class GameTests
     <Fact>
     Public Sub CollisionsCostLivesUntilGameOverAndEnterRestarts()
         Press(Keys.Enter)
-        Dim ship = State("player2")
+        Dim ship = State("playerShip")
         AddEnemy(Light, 400, 500)
         Tick()
         Assert.Equal(4, ship.Lives)
