@@ -152,7 +152,6 @@ Public Class Form1
         ' Collision: bullets vs enemies
         For i = bullets.Count - 1 To 0 Step -1
             Dim bRect As RectangleF = bullets(i).Bounds
-            Dim hit As Boolean = False
             For j = enemies.Count - 1 To 0 Step -1
                 If bRect.IntersectsWith(enemies(j).Bounds) Then
                     ' Damage enemy
@@ -160,7 +159,6 @@ Public Class Form1
                     ' Exit For below is needed because bullets(i) has just been removed. Reading
                     ' it again would pick up another bullet or run past the end of the list.
                     bullets.RemoveAt(i)
-                    hit = True
                     If enemies(j).Health <= 0 Then
                         score += enemies(j).ScoreValue
                         ' Spawn explosion at enemy location
@@ -174,7 +172,6 @@ Public Class Form1
                     Exit For
                 End If
             Next
-            If hit Then Continue For
         Next
 
         ' Collision: player vs enemies
@@ -537,7 +534,7 @@ Public Class Form1
             alpha = Math.Max(0, Math.Min(255, alpha))
             Dim col As Color = Color.FromArgb(alpha, Color.Orange)
             Using b As New SolidBrush(col)
-                g.FillEllipse(b, CSng(Position.X - r / 2), CSng(Position.Y - r / 2), r, r)
+                g.FillEllipse(b, Position.X - r / 2, Position.Y - r / 2, r, r)
             End Using
         End Sub
     End Class
